@@ -109,6 +109,8 @@ Public Class FormBootLoader
         End If
         If My.Settings.Idioma = "en" Then
             Idioma_en.Checked = True
+        ElseIf My.Settings.Idioma = "zh-Hans" Then
+            Idioma_cn.Checked = True
         Else
             Idioma_es.Checked = True
         End If
@@ -1990,6 +1992,7 @@ fallo_lectura:
         resources.ApplyResources(IdiomaToolStripMenuItem, IdiomaToolStripMenuItem.Name, New System.Globalization.CultureInfo(lang))
         resources.ApplyResources(PuertoSerieToolStripMenuItem, PuertoSerieToolStripMenuItem.Name, New System.Globalization.CultureInfo(lang))
         resources.ApplyResources(AcercaDeToolStripMenuItem, AcercaDeToolStripMenuItem.Name, New System.Globalization.CultureInfo(lang))
+        resources.ApplyResources(AyudaToolStripMenuItem, AyudaToolStripMenuItem.Name, New System.Globalization.CultureInfo(lang))
 
         resources.ApplyResources(SistemaToolStripMenuItem, SistemaToolStripMenuItem.Name, New System.Globalization.CultureInfo(lang))
 

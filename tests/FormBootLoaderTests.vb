@@ -15,6 +15,26 @@ Public Class FormBootLoaderTests
     End Sub
 
     <Fact>
+    Public Sub ElIdiomaCambiaLosTextosDeLaVentanaYDeLosMensajes()
+        EnVentana(Sub(f)
+                      Try
+                          Llamar(f, "SeleccionaNuevoIdioma", "es-ES")
+                          Assert.Equal("Examinar...", f.butExaminar.Text)
+                          Assert.Equal("Ayuda", f.AyudaToolStripMenuItem.Text)
+                          Assert.Equal("Error de conexión", textos.ConError)
+                          Assert.StartsWith("Actualización de firmware 190iD  -  Versión", f.Text)
+                          Llamar(f, "SeleccionaNuevoIdioma", "zh-Hans")
+                          Assert.Equal("浏览...", f.butExaminar.Text)
+                          Assert.Equal("连接错误", textos.ConError)
+                      Finally
+                          Llamar(f, "SeleccionaNuevoIdioma", "en")
+                      End Try
+                      Assert.Equal("Browse...", f.butExaminar.Text)
+                      Assert.Equal("Connection error", textos.ConError)
+                  End Sub)
+    End Sub
+
+    <Fact>
     Public Sub UnaImagenValidaMuestraSuTamañoYVersiones()
         Dim ruta As String = Imagen(4096)
         EnVentana(Sub(f)
