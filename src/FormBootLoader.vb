@@ -87,6 +87,12 @@ Public Class FormBootLoader
             My.Settings.PuertoBL = 1
             My.Settings.Save()
         End If
+        For k As Integer = 1 To 16
+            Dim mnuPuerto As New ToolStripMenuItem("COM" & k)
+            mnuPuerto.Checked = (My.Settings.PuertoBL = k.ToString)
+            AddHandler mnuPuerto.Click, AddressOf GestionClickSeleccionPuerto
+            PuertoSerieToolStripMenuItem.DropDownItems.Add(mnuPuerto)
+        Next
         ' Any stored value other than 1199 counts as a first run. The language then follows the
         ' installed UI culture ("es" gives Spanish, anything else English), and storing 1199 makes
         ' this happen once.

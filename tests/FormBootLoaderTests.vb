@@ -35,6 +35,25 @@ Public Class FormBootLoaderTests
     End Sub
 
     <Fact>
+    Public Sub ElegirUnPuertoSerieGuardaSuNumero()
+        EnVentana(Sub(f)
+                      Dim puertos As ToolStripItemCollection = f.PuertoSerieToolStripMenuItem.DropDownItems
+                      Assert.Equal(16, puertos.Count)
+                      Assert.Equal("COM16", puertos(15).Text)
+                      Dim anterior As String = Global.BootloaderDC_190iD.My.Settings.PuertoBL
+                      Try
+                          puertos(2).PerformClick()
+                          Assert.Equal("3", Global.BootloaderDC_190iD.My.Settings.PuertoBL)
+                          For k As Integer = 0 To 15
+                              Assert.Equal(k = 2, CType(puertos(k), ToolStripMenuItem).Checked)
+                          Next
+                      Finally
+                          Global.BootloaderDC_190iD.My.Settings.PuertoBL = anterior
+                      End Try
+                  End Sub)
+    End Sub
+
+    <Fact>
     Public Sub UnaImagenValidaMuestraSuTamañoYVersiones()
         Dim ruta As String = Imagen(4096)
         EnVentana(Sub(f)

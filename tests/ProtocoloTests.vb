@@ -5,7 +5,7 @@ Public Class ProtocoloTests
         Text.Encoding.ASCII.GetBytes("0256V1.2.3.4V1.2.0.00105CN000190").CopyTo(buffer, 3)
         buffer(35) = 1
         buffer(36) = 12
-        Dim tamaño, version, aprobada, boot, hardware, software As String
+        Dim tamaño As String = "", version As String = "", aprobada As String = "", boot As String = "", hardware As String = "", software As String = ""
         Dim bootActivo As Boolean
         Dim sectores As Integer
         Assert.True(DecodeInfoCommand(buffer, tamaño, version, aprobada, boot, hardware, software, bootActivo, sectores))
