@@ -236,6 +236,7 @@ Namespace Peak.Can.Basic
             Dim indice As Integer = trama.DATA(1) + 256 * trama.DATA(2)
             Dim subindice As Byte = trama.DATA(3)
             Dim valor As UInteger = BitConverter.ToUInt32(trama.DATA, 4)
+            Dim descarga As Boolean = (trama.DATA(0) = &H23 OrElse trama.DATA(0) = &H2B OrElse trama.DATA(0) = &H2F) AndAlso indice = &H2A00
             Dim respuesta As Byte = &H60
             If trama.DATA(0) = &H40 Then
                 respuesta = &H43
@@ -250,7 +251,7 @@ Namespace Peak.Can.Basic
                 Else
                     respuesta = &H80
                 End If
-            ElseIf (trama.DATA(0) = &H23 OrElse trama.DATA(0) = &H2B OrElse trama.DATA(0) = &H2F) AndAlso indice = &H2A00 AndAlso subindice = 1 Then
+            ElseIf descarga AndAlso subindice = 1 Then
                 Select Case valor
                     Case 0
                         Estado = 0
@@ -263,13 +264,12 @@ Namespace Peak.Can.Basic
                     Case 6
                         If Estado = 4 Then BootloaderActivo = True
                 End Select
-                valor = 0
-            ElseIf (trama.DATA(0) = &H23 OrElse trama.DATA(0) = &H2B OrElse trama.DATA(0) = &H2F) AndAlso indice = &H2A00 AndAlso subindice = 2 Then
+            ElseIf descarga AndAlso subindice = 2 Then
                 Clave = valor
-                valor = 0
             Else
                 respuesta = &H80
             End If
+            If respuesta = &H60 Then valor = 0
             If respuesta = &H80 Then valor = &H6020000
             Dim v() As Byte = BitConverter.GetBytes(valor)
             Dim r As New TPCANMsg With {.ID = CUInt(&H580 + Nodo), .MSGTYPE = TPCANMessageType.PCAN_MESSAGE_STANDARD, .LEN = 8, .DATA = New Byte(7) {}}
