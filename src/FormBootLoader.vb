@@ -66,8 +66,8 @@ Public Class FormBootLoader
         ' butExaminar is disabled only by DisableAllButtons, so closing is refused while an update
         ' runs.
         If Not butExaminar.Enabled Then e.Cancel = True
-        ' The PCAN channel is released when it is running.
-        If enCanActive = CAN_Status.CANST_RUN Then
+        ' The PCAN channel is released when it is running and the close goes ahead.
+        If enCanActive = CAN_Status.CANST_RUN And Not e.Cancel Then
             PCANBasic.Uninitialize(PCANBasic.PCAN_USBBUS1)
             enCanActive = CAN_Status.CANST_STOP
         End If
@@ -173,6 +173,7 @@ Public Class FormBootLoader
                 EstatusConexio.Text = "Fail"
             End If
 
+            ModeToolStripMenuItem.Visible = True
             butSearch.Visible = True
             If ClearDCellsFound Then
                 lblSearchStatus.Text = ""

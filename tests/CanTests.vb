@@ -70,6 +70,21 @@ Public Class CanTests
     End Sub
 
     <Fact>
+    Public Sub UnCierreDuranteLaActualizacionSeRechazaYElCanalSigue()
+        EnVentana(Sub(f)
+                      f.TryConnectCANInterface()
+                      Llamar(f, "DisableAllButtons")
+                      Try
+                          f.Close()
+                          Assert.True(f.Visible)
+                          Assert.Equal(CAN_Status.CANST_RUN, enCanActive)
+                      Finally
+                          Llamar(f, "EnableAllButtons")
+                      End Try
+                  End Sub)
+    End Sub
+
+    <Fact>
     Public Sub SinRespuestaDelNodoNoSeEntraEnElBootloader()
         Bus("1500@5")
         EnVentana(Sub(f)

@@ -35,6 +35,17 @@ Public Class FormBootLoaderTests
     End Sub
 
     <Fact>
+    Public Sub DeSerieACANVuelveElMenuModo()
+        EnVentana(Sub(f)
+                      f.SERIALToolStripMenuItem.PerformClick()
+                      Assert.False(f.ModeToolStripMenuItem.Available)
+                      f.CANToolStripMenuItem.PerformClick()
+                      Assert.Equal("CAN", f.SystemConection.Text)
+                      Assert.True(f.ModeToolStripMenuItem.Available)
+                  End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ElegirUnPuertoSerieGuardaSuNumero()
         EnVentana(Sub(f)
                       Dim puertos As ToolStripItemCollection = f.PuertoSerieToolStripMenuItem.DropDownItems
