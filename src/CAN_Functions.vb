@@ -139,7 +139,7 @@ Module CAN_Functions
         Loop Until (((st = PCAN_ERROR_OK) And bResponseID) Or (st = PCAN_ERROR_BUSOFF) Or Declaraciones.bTimerTimeout)
 
         ' If the timer expires right after a non-matching frame, this reports "no reply" instead
-        ' of OK. The multi-device search relies on QRCVEMPTY to stop collecting.
+        ' of OK. The multi-device search stops collecting on any status but OK.
         If ((st = PCAN_ERROR_OK) And Not (bResponseID)) Then st = PCAN_ERROR_QRCVEMPTY
 
         Return st
@@ -180,8 +180,9 @@ Module CAN_Functions
     End Function
 
     ''' <summary>
-    ''' Collects one reply per device answering a single command until the reply wait ends empty or
-    ''' 100 replies arrive. CANMsg must have room for them.
+    ''' Collects one reply per device answering a single command until the reply wait ends without
+    ''' one (empty, bus-off or any other error) or 100 replies arrive; True when one came. CANMsg
+    ''' must have room for them.
     ''' </summary>
     Public Function CAN_SendCAN_Command_MultiCell(ID As UInt32, cmd As String, adr As Int64, length As UInt32, ByRef CANMsg() As TPCANMsg, ByRef NumDCells As Integer, Timeout As Int64) As Boolean
         Dim st As Peak.Can.Basic.TPCANStatus
@@ -200,10 +201,10 @@ Module CAN_Functions
                     NumDCells = NumDCells + 1
                     CAN_SendCAN_Command_MultiCell = True
                 Else
-                    CAN_SendCAN_Command_MultiCell = False
+                    CAN_SendCAN_Command_MultiCell = (NumDCells > 0)
                 End If
                 'Trobat dispositiu
-            Loop Until (st = PCAN_ERROR_QRCVEMPTY) Or NumDCells >= 100
+            Loop Until (st <> PCAN_ERROR_OK) Or NumDCells >= 100
         Else
             CAN_SendCAN_Command_MultiCell = False
         End If
@@ -365,8 +366,9 @@ Module CAN_Functions
                 Else
                     varCm142_longitud = varAdrFi - varAdrInici
                 End If
+                ' Past the end of the file ReadByte gives -1, which pads with &HFF.
                 For varCntLect = 0 To varCm142_longitud - 1
-                    varBuffer1(varCntLect) = fs.ReadByte
+                    varBuffer1(varCntLect) = fs.ReadByte And &HFF
                 Next varCntLect
                 i = 0
                 varCant = comResp.RX_NAK
@@ -596,14 +598,14 @@ Fail:
             For i = 0 To NumDCells
                 ' Replies with IDs up to &H800 are not recorded. Results go into DCell_Found, and
                 ' pos counts those kept.
-                If TxMsgR(pos).ID > &H800 Then
-                    DCell_Found(pos).ID = TxMsgR(pos).ID
-                    DCell_Found(pos).Status = TxMsgR(pos).DATA(6)
+                If TxMsgR(i).ID > &H800 Then
+                    DCell_Found(pos).ID = TxMsgR(i).ID
+                    DCell_Found(pos).Status = TxMsgR(i).DATA(6)
                     Dim n As Integer
                     Dim valor As UInt32 = 0
                     For n = 5 To 2 Step -1
                         valor = valor * 256
-                        valor = valor + TxMsgR(pos).DATA(n)
+                        valor = valor + TxMsgR(i).DATA(n)
                     Next n
                     DCell_Found(pos).SNR = valor
                     pos = pos + 1
@@ -624,6 +626,10 @@ Fail:
         Next i
 
         WaitCAN_Heartbeat(2000)
+        ' Counts the nodes 1 to 127 heard, as the search lists them.
+        For i = 1 To 127
+            If Dcell_Heartbeat_Rx(i) Then NumDCells = NumDCells + 1
+        Next i
         Return NumDCells
 
     End Function

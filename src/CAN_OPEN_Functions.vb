@@ -70,6 +70,7 @@ Module CAN_OPEN_Functions
         tx_can_msg.ID = COBID
         tx_can_msg.LEN = NdataBytes
         tx_can_msg.MSGTYPE = TPCANMessageType.PCAN_MESSAGE_STANDARD
+        tx_can_msg.DATA = New Byte(7) {}
 
         For i = 0 To 7
             tx_can_msg.DATA(i) = dataTx.Data(i)
@@ -300,6 +301,7 @@ Module CAN_OPEN_Functions
         ' node.
         tx_can_msg.ID = 0
         tx_can_msg.LEN = 2
+        tx_can_msg.DATA = New Byte(7) {}
 
         tx_can_msg.DATA(0) = cmd
         tx_can_msg.DATA(1) = Node
@@ -342,7 +344,7 @@ Module CAN_OPEN_Functions
     End Function
 
     ''' <summary>
-    ''' Makes at most two attempts to read subindex 1 of &amp;H2A00.
+    ''' Makes at most two attempts to read subindex 1 of &amp;H2A00, and gives -1 when both fail.
     ''' </summary>
     Private Function bReadMSStatusRegister(id As Integer) As Integer
         Dim ReadString As String
@@ -362,6 +364,7 @@ Module CAN_OPEN_Functions
         Loop While (Cont1 < 2) And (bRead = False)
 
         'Lee el registro de estado
+        If Not bRead Then Return -1
         Return Val(ReadString)
 
     End Function

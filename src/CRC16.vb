@@ -572,7 +572,8 @@ Module CRC16
     ''' <summary>
     ''' Both addresses are inclusive, so 0 to 1023 gives a Length of 1024. The CRC is taken over
     ''' that many bytes from the start of the stream, so Initial_adr affects only the count. If
-    ''' End_adr is below Initial_adr, the function returns False and leaves check_fichero unchanged.
+    ''' End_adr is below Initial_adr, or the count is more than the file holds, the function
+    ''' returns False and leaves check_fichero unchanged.
     ''' </summary>
     Public Function ReadFileBinBlockCRC16(fs As IO.FileStream, Initial_adr As Long, End_adr As Long, ByRef check_fichero As Long) As Boolean
 
@@ -580,7 +581,7 @@ Module CRC16
 
         Length = End_adr - Initial_adr + 1
 
-        If (Length > 0) Then
+        If (Length > 0) And (Length <= fs.Length) Then
 
             check_fichero = CALC_CRC16(fs, Length)
 

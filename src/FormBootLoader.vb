@@ -466,12 +466,12 @@ Public Class FormBootLoader
 
         Dim tamanyBloc As Integer
         tamanyBloc = FLASH_SECTOR_SIZE
-        ' Everything after the first sector is written first. The length is padded by its
-        ' remainder mod 4, e.g. 7954 becomes 7956. ProgFlashBlockSERIAL rejects any length that is
-        ' not a multiple of 4 with code 4.
-        cntBytesLeer = m_length - FLASH_SECTOR_SIZE
-        If cntBytesLeer > 0 Then
-            j = cntBytesLeer Mod 4
+        ' Everything after the first sector is written first, nothing for an image of one sector
+        ' or less. The length is padded up to a multiple of 4, e.g. 7953 becomes 7956.
+        ' ProgFlashBlockSERIAL rejects any length that is not a multiple of 4 with code 4.
+        cntBytesLeer = Math.Max(m_length - FLASH_SECTOR_SIZE, 0)
+        If m_length > 0 Then
+            j = (4 - cntBytesLeer Mod 4) Mod 4
             cntBytesLeer = cntBytesLeer + j
 
             ' File offset 2048 goes to the load address plus 2048. The first 2048 bytes follow at
@@ -482,6 +482,8 @@ Public Class FormBootLoader
                 'Hay algun error de grabacion: avortamos
                 MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, CType(MsgBoxStyle.Critical, MsgBoxStyle))
                 EnableAllButtons()
+                fs.Close()
+                If PuertoSerie.IsOpen Then PuertoSerie.Close()
                 Exit Sub
             End If
             'primer segment fora el bucle...
@@ -505,6 +507,8 @@ Public Class FormBootLoader
 
                 'Finalizem la tasca
                 EnableAllButtons()
+                fs.Close()
+                If PuertoSerie.IsOpen Then PuertoSerie.Close()
                 Exit Sub
             End If
             ' 1 means the checksums match; the other codes are named by GetVerificationErrorText.
@@ -537,7 +541,7 @@ Public Class FormBootLoader
 
         ' The elapsed time in ms is shown in seconds with one decimal: 45320 ms shows as 45.3.
         txtInfo.Text = txtInfo.Text & My.Resources.textos.TotalTime & " " & FormatNumber((Environment.TickCount - t1) / 1000, 1, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault) & " " & My.Resources.textos.Seconds
-
+        EnableAllButtons()
         Exit Sub
 MalamentFitxer:
         If Err().Number = 75 Then
@@ -545,7 +549,8 @@ MalamentFitxer:
         Else
             MsgBox(Err.Description, MsgBoxStyle.Critical, "Error")
         End If
-
+        If fs IsNot Nothing Then fs.Close()
+        If PuertoSerie.IsOpen Then PuertoSerie.Close()
         EnableAllButtons()
     End Sub
     ''' <summary>
@@ -709,9 +714,9 @@ MalamentFitxer:
 
         Dim tamanyBloc As Integer
         tamanyBloc = FLASH_SECTOR_SIZE
-        cntBytesLeer = m_length - (FLASH_SECTOR_SIZE)
-        If cntBytesLeer > 0 Then
-            j = cntBytesLeer Mod 4
+        cntBytesLeer = Math.Max(m_length - (FLASH_SECTOR_SIZE), 0)
+        If m_length > 0 Then
+            j = (4 - cntBytesLeer Mod 4) Mod 4
             cntBytesLeer = cntBytesLeer + j
             ' Same split as the serial path: file offset 2048 onward first, then the first 2048
             ' bytes once sector i has been erased.
@@ -720,6 +725,7 @@ MalamentFitxer:
                 'Hay algun error de grabacion: avortamos
                 MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, CType(MsgBoxStyle.Critical, MsgBoxStyle))
                 EnableAllButtons()
+                fs.Close()
                 Exit Function
             End If
 
@@ -743,6 +749,7 @@ MalamentFitxer:
 
                 'Finalizem la tasca
                 EnableAllButtons()
+                fs.Close()
                 Exit Function
             End If
             EstatOperacio = VerifyDataWritedCAN(IdCan29, fs, DireccionCargaPrograma, tamanyBloc, m_length)
@@ -779,6 +786,7 @@ MalamentFitxer:
         Else
             MsgBox(Err.Description, MsgBoxStyle.Critical, "Error")
         End If
+        If fs IsNot Nothing Then fs.Close()
         EnableAllButtons()
     End Function
     ''' <summary>
@@ -850,10 +858,13 @@ MalamentFitxer:
             lLabVersion.Visible = False
         End If
         fs.Close()
-
+        Exit Function
 
 ErrorEnArchivo:
-
+        ' A file that cannot be opened or read is refused with the reason.
+        InfoArchivo = False
+        If fs IsNot Nothing Then fs.Close()
+        MsgBox(Err.Description, MsgBoxStyle.Critical, "Error")
     End Function
     ''' <summary>
     ''' Header fields are read at fixed offsets: version, 8 bytes at 192; software mark, 4 at 200;
@@ -1443,8 +1454,9 @@ ErrorEnArchivo:
             Else
                 bytesToUploadFinal = Final - count
             End If
+            ' Past the end of the file ReadByte gives -1, which pads with &HFF.
             For k = 0 To bytesToUploadFinal - 1
-                Flash_Data(k) = CByte(fs.ReadByte())
+                Flash_Data(k) = CByte(fs.ReadByte() And &HFF)
             Next
 
             Reintentos = 0
@@ -2169,7 +2181,7 @@ fallo_lectura:
         Dim VerTemp As String
         Dim Contador As Integer
 
-        VerTemp = LongToStringHexa(Val(VerInput))
+        VerTemp = ConvertToRealASCII(LongToStringHexa(Val(VerInput)))
 
         texte = "V1."
         For Contador = 0 To 3

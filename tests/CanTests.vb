@@ -24,6 +24,11 @@ Public Class CanTests
                       f.butActualizar.PerformClick()
                       Assert.Equal({textos.ErrMasDeUnaCelula}, Mensajes.ToArray())
                       Assert.Equal("", f.txtInfo.Text)
+                      Assert.Equal(1, uiBuscarCelulaCANOPEN())
+                      ' SNR 20 answers from id &H500, which the search leaves out; the device answering after it is kept.
+                      Bus("20,1600")
+                      f.butSearch.PerformClick()
+                      Assert.Equal({"102400|1600|01.02.03"}, Lista(f))
                   End Sub)
     End Sub
 
@@ -45,6 +50,58 @@ Public Class CanTests
                           Assert.Equal(1, VerifyDataWritedCAN(1600 * 64, escrito, &H8006000, 2048, 6000))
                           Assert.Equal(2, VerifyDataWritedCAN(1600 * 64, otro, &H8006000, 2048, 6000))
                       End Using
+                      ' A length past the first sector that is not a multiple of 4 is padded past the end of the file.
+                      ruta = Imagen(6001)
+                      f.butSearch.PerformClick()
+                      Assert.True(Elegir(f, ruta))
+                      f.butActualizar.PerformClick()
+                      Assert.Empty(Mensajes)
+                      Assert.Contains(textos.UpdateFinished, f.txtInfo.Text)
+                      Using escrito As New FileStream(ruta, FileMode.Open, FileAccess.Read)
+                          Assert.Equal(1, VerifyDataWritedCAN(1600 * 64, escrito, &H8006000, 2048, 6001))
+                      End Using
+                  End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ElegirSerieDuranteLaBusquedaNoLaCuelga()
+        Bus("")
+        EnVentana(Sub(f)
+                      Dim colgada As Boolean = False
+                      Dim serie As New Windows.Forms.Timer With {.Interval = 10}
+                      Dim rescate As New Windows.Forms.Timer With {.Interval = 1500}
+                      ' SERIAL is chosen once the search waits 200 ms for the devices' replies.
+                      AddHandler serie.Tick, Sub()
+                                                 If Not f.tmrTimeOut.Enabled OrElse f.tmrTimeOut.Interval <> 200 Then Return
+                                                 serie.Stop()
+                                                 f.SERIALToolStripMenuItem.PerformClick()
+                                             End Sub
+                      ' Still collecting replies when the heartbeat wait should have begun: CAN again ends it.
+                      AddHandler rescate.Tick, Sub()
+                                                   rescate.Stop()
+                                                   colgada = Not f.tmrSearch.Enabled
+                                                   f.CANToolStripMenuItem.PerformClick()
+                                               End Sub
+                      serie.Start()
+                      rescate.Start()
+                      Try
+                          f.butSearch.PerformClick()
+                      Finally
+                          serie.Dispose()
+                          rescate.Dispose()
+                          f.CANToolStripMenuItem.PerformClick()
+                      End Try
+                      Assert.False(colgada)
+                  End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub LosMensajesRPDOYNMTSeEscriben()
+        Bus("1500@5")
+        EnVentana(Sub(f)
+                      f.TryConnectCANInterface()
+                      Assert.True(CAN_SendRPDOFunction(5, 8, New ByteBuffer8 With {.Data = New Byte(7) {}}))
+                      Assert.True(CANOPEN_NMT_Write(5, 1))
                   End Sub)
     End Sub
 
