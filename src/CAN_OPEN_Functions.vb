@@ -11,14 +11,14 @@ Module CAN_OPEN_Functions
         Dim ff As TPCANMsg
 
         ff = New TPCANMsg
-        ff.DATA = Array.CreateInstance(GetType(Byte), 8)
+        ff.DATA = New Byte(7) {}
 
         ff.ID = COB_ID
         ff.MSGTYPE = TPCANMessageType.PCAN_MESSAGE_STANDARD
         ff.LEN = 8
         ff.DATA(0) = cmdByte
-        ff.DATA(1) = CInt(index And 255)
-        ff.DATA(2) = CInt(index \ 256)
+        ff.DATA(1) = index And 255
+        ff.DATA(2) = index \ 256
         ff.DATA(3) = subindex
 
         For x = 4 To 7
@@ -36,7 +36,7 @@ Module CAN_OPEN_Functions
     Public Function DecodeRxMsgCANOPEN(CAN_RxFrame As TPCANMsg) As Declaraciones.CANopenFrame
         Dim f As Declaraciones.CANopenFrame
         f = New Declaraciones.CANopenFrame
-        f.Data = Array.CreateInstance(GetType(Byte), 4)
+        f.Data = New Byte(3) {}
 
         f.COB_ID = CAN_RxFrame.ID
         f.cmdByte = CAN_RxFrame.DATA(0)

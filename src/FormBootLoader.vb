@@ -249,7 +249,7 @@ Public Class FormBootLoader
             'Busquem el ID de la de la DCELL
             TryConnectCANInterface()
             If enCanActive <> CAN_Status.CANST_RUN Then
-                MsgBox(My.Resources.textos.ErrCANnoActivo, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+                MsgBox(My.Resources.textos.ErrCANnoActivo, MsgBoxStyle.Critical)
                 Exit Sub
             End If
             If bSeleccionaID(k, k1) Then
@@ -296,7 +296,7 @@ Public Class FormBootLoader
             lstDCELLsList.Items.Item(0).Checked = True
             Return True
         End If
-        MsgBox(My.Resources.textos.ErrMasDeUnaCelula, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+        MsgBox(My.Resources.textos.ErrMasDeUnaCelula, MsgBoxStyle.Critical)
         Return False
     End Function
     ''' <summary>
@@ -371,7 +371,7 @@ Public Class FormBootLoader
         PuertoSerie.DiscardNull = False
         If txtArchivo.Text = "" Then
 
-            MsgBox(My.Resources.textos.SeleccionaArchivoValido, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+            MsgBox(My.Resources.textos.SeleccionaArchivoValido, MsgBoxStyle.Critical)
             EnableAllButtons()
             Exit Sub
         End If
@@ -398,7 +398,7 @@ Public Class FormBootLoader
             txtInfo.Text = My.Resources.textos.ConOk & vbCrLf
 
         Else
-            MsgBox(My.Resources.textos.ConError, CType(MsgBoxStyle.Critical, MsgBoxStyle), My.Resources.textos.AtenciónError)
+            MsgBox(My.Resources.textos.ConError, MsgBoxStyle.Critical, My.Resources.textos.AtenciónError)
             EnableAllButtons()
             fs.Close()
             PuertoSerie.Close()
@@ -434,7 +434,7 @@ Public Class FormBootLoader
         ' The boot sectors plus the image sectors must fit in the reported capacity.
         If ((i + Neraser) > BlocksToGrabar) Then
             txtInfo.Text = txtInfo.Text & My.Resources.textos._Fail
-            MsgBox(My.Resources.textos.ProgramTooLarge, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+            MsgBox(My.Resources.textos.ProgramTooLarge, MsgBoxStyle.Critical)
             EnableAllButtons()
             fs.Close()
             Exit Sub
@@ -447,7 +447,7 @@ Public Class FormBootLoader
 
         If EstatOperacio <> 1 Then
             txtInfo.Text = txtInfo.Text & My.Resources.textos._Fail
-            MsgBox(My.Resources.textos.ErrorEraseFlash, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+            MsgBox(My.Resources.textos.ErrorEraseFlash, MsgBoxStyle.Critical)
             EnableAllButtons()
             fs.Close()
             Exit Sub
@@ -460,7 +460,7 @@ Public Class FormBootLoader
 
         DispStr1 = txtInfo.Text
 
-        EstatModeCodi = CByte(0)
+        EstatModeCodi = 0
 
         DispStr = txtInfo.Text
 
@@ -480,7 +480,7 @@ Public Class FormBootLoader
             ' On failure the code is shown as a digit, Chr(code + 48), so 2 appears as "2".
             If (EstatOperacio <> 1) Then
                 'Hay algun error de grabacion: avortamos
-                MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+                MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, MsgBoxStyle.Critical)
                 EnableAllButtons()
                 fs.Close()
                 If PuertoSerie.IsOpen Then PuertoSerie.Close()
@@ -490,19 +490,19 @@ Public Class FormBootLoader
             EstatOperacio = EraseFlashSectorsSERIAL(txtInfo, (i), 1)
             If EstatOperacio <> 1 Then
                 txtInfo.Text = txtInfo.Text & My.Resources.textos._Fail
-                MsgBox(My.Resources.textos.ErrorEraseFlash, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+                MsgBox(My.Resources.textos.ErrorEraseFlash, MsgBoxStyle.Critical)
                 EnableAllButtons()
                 fs.Close()
                 Exit Sub
             End If
             txtInfo.Text = DispStr
 
-            EstatModeCodi = CByte(0)
+            EstatModeCodi = 0
             EstatOperacio = ProgFlashBlockSERIAL(0, DireccionCargaPrograma, FLASH_SECTOR_SIZE, CByte(EstatModeCodi), txtInfo, fs, ContadorBytesGrabados, m_length)
 
             If (EstatOperacio <> 1) Then
                 'Hay algun error de grabacion: avortamos
-                MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+                MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, MsgBoxStyle.Critical)
 
 
                 'Finalizem la tasca
@@ -515,7 +515,7 @@ Public Class FormBootLoader
             EstatOperacio = VerifyDataWritedSERIE(fs, DireccionCargaPrograma, tamanyBloc, m_length)
             If EstatOperacio <> 1 Then
                 txtInfo.Text = txtInfo.Text & My.Resources.textos.VerifError & vbCrLf
-                MsgBox(GetVerificationErrorText(EstatOperacio), CType(MsgBoxStyle.Critical, MsgBoxStyle))
+                MsgBox(GetVerificationErrorText(EstatOperacio), MsgBoxStyle.Critical)
 
                 EnableAllButtons()
                 fs.Close()
@@ -527,7 +527,7 @@ Public Class FormBootLoader
         ' A missing ACK here shows ResetError, but the image has already been written and
         ' verified.
         If ucSendCommand2("S", &H55A005A, 0, 5, 300, True) <> 1 Then
-            MsgBox(My.Resources.textos.ResetError, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+            MsgBox(My.Resources.textos.ResetError, MsgBoxStyle.Critical)
         Else
             txtInfo.Text = txtInfo.Text + My.Resources.textos.UpdateFinished & vbCrLf
         End If
@@ -589,7 +589,7 @@ MalamentFitxer:
         Actualiza_CAN = False
         DisableAllButtons()
         If txtArchivo.Text = "" Then
-            MsgBox(My.Resources.textos.SeleccionaArchivoValido, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+            MsgBox(My.Resources.textos.SeleccionaArchivoValido, MsgBoxStyle.Critical)
             EnableAllButtons()
             Exit Function
         End If
@@ -632,7 +632,7 @@ MalamentFitxer:
                 txtInfo.Text = My.Resources.textos.ConOk & vbCrLf
 
             Else
-                MsgBox(My.Resources.textos.ConError, CType(MsgBoxStyle.Critical, MsgBoxStyle), My.Resources.textos.AtenciónError)
+                MsgBox(My.Resources.textos.ConError, MsgBoxStyle.Critical, My.Resources.textos.AtenciónError)
                 EnableAllButtons()
                 fs.Close()
                 PuertoSerie.Close()
@@ -645,7 +645,7 @@ MalamentFitxer:
                 ' bSeleccionaID sets for IDs above 2048. All further traffic uses IdCan29.
                 If Not DCELL_CANOPEN_EntrarEnBootloader(IDcan) Then
 
-                    MsgBox(My.Resources.textos.ConError, CType(MsgBoxStyle.Critical, MsgBoxStyle), My.Resources.textos.AtenciónError)
+                    MsgBox(My.Resources.textos.ConError, MsgBoxStyle.Critical, My.Resources.textos.AtenciónError)
                     EnableAllButtons()
                     fs.Close()
                     Exit Function
@@ -656,7 +656,7 @@ MalamentFitxer:
                 txtInfo.Text = My.Resources.textos.ConOk & vbCrLf
 
             Else
-                MsgBox(My.Resources.textos.ConError, CType(MsgBoxStyle.Critical, MsgBoxStyle), My.Resources.textos.AtenciónError)
+                MsgBox(My.Resources.textos.ConError, MsgBoxStyle.Critical, My.Resources.textos.AtenciónError)
                 EnableAllButtons()
                 fs.Close()
                 Exit Function
@@ -686,7 +686,7 @@ MalamentFitxer:
         i = SizeBootSectors
         If ((i + Neraser) > BlocksToGrabar) Then
             txtInfo.Text = txtInfo.Text & My.Resources.textos._Fail
-            MsgBox(My.Resources.textos.ProgramTooLarge, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+            MsgBox(My.Resources.textos.ProgramTooLarge, MsgBoxStyle.Critical)
             EnableAllButtons()
             fs.Close()
             Exit Function
@@ -695,7 +695,7 @@ MalamentFitxer:
         EstatOperacio = EraseFlashSectorsCAN(IdCan29, txtInfo, (i + 1), CInt(Neraser - 1))
         If EstatOperacio = 0 Then
             txtInfo.Text = txtInfo.Text & My.Resources.textos._Fail
-            MsgBox(My.Resources.textos.ErrorEraseFlash, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+            MsgBox(My.Resources.textos.ErrorEraseFlash, MsgBoxStyle.Critical)
             EnableAllButtons()
             fs.Close()
             Exit Function
@@ -708,7 +708,7 @@ MalamentFitxer:
 
         DispStr1 = txtInfo.Text
 
-        EstatModeCodi = CByte(0)
+        EstatModeCodi = 0
 
         DispStr = txtInfo.Text
 
@@ -723,7 +723,7 @@ MalamentFitxer:
             EstatOperacio = ProgFlashBlockCAN(IdCan29, tamanyBloc, DireccionCargaPrograma + FLASH_SECTOR_SIZE, cntBytesLeer, CByte(EstatModeCodi), txtInfo, fs, ContadorBytesGrabados, m_length)
             If (EstatOperacio <> 1) Then
                 'Hay algun error de grabacion: avortamos
-                MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+                MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, MsgBoxStyle.Critical)
                 EnableAllButtons()
                 fs.Close()
                 Exit Function
@@ -733,18 +733,18 @@ MalamentFitxer:
             EstatOperacio = EraseFlashSectorsCAN(IdCan29, txtInfo, (i), 1)
             If EstatOperacio = 0 Then
                 txtInfo.Text = txtInfo.Text & My.Resources.textos._Fail
-                MsgBox(My.Resources.textos.ErrorEraseFlash, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+                MsgBox(My.Resources.textos.ErrorEraseFlash, MsgBoxStyle.Critical)
                 EnableAllButtons()
                 fs.Close()
                 Exit Function
             End If
             txtInfo.Text = DispStr
 
-            EstatModeCodi = CByte(0)
+            EstatModeCodi = 0
             EstatOperacio = ProgFlashBlockCAN(IdCan29, 0, DireccionCargaPrograma, FLASH_SECTOR_SIZE, CByte(EstatModeCodi), txtInfo, fs, ContadorBytesGrabados, m_length)
             If (EstatOperacio <> 1) Then
                 'Hay algun error de grabacion: avortamos
-                MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+                MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, MsgBoxStyle.Critical)
 
 
                 'Finalizem la tasca
@@ -755,7 +755,7 @@ MalamentFitxer:
             EstatOperacio = VerifyDataWritedCAN(IdCan29, fs, DireccionCargaPrograma, tamanyBloc, m_length)
             If EstatOperacio <> 1 Then
                 txtInfo.Text = txtInfo.Text & My.Resources.textos.VerifError & vbCrLf
-                MsgBox(GetVerificationErrorText(EstatOperacio), CType(MsgBoxStyle.Critical, MsgBoxStyle))
+                MsgBox(GetVerificationErrorText(EstatOperacio), MsgBoxStyle.Critical)
 
                 EnableAllButtons()
                 fs.Close()
@@ -765,7 +765,7 @@ MalamentFitxer:
         txtInfo.Text = txtInfo.Text + vbCrLf
         txtInfo.Text = txtInfo.Text + My.Resources.textos.UpdateOK & vbCrLf & My.Resources.textos.Reseting & vbCrLf
         If Not bResetEquipoCAN(IdCan29) Then
-            MsgBox(My.Resources.textos.ResetError, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+            MsgBox(My.Resources.textos.ResetError, MsgBoxStyle.Critical)
         Else
             txtInfo.Text = txtInfo.Text & My.Resources.textos.UpdateFinished & vbCrLf
         End If
@@ -810,10 +810,10 @@ MalamentFitxer:
                 result = False
 
             Else
-                MsgBox(My.Resources.textos.CompatibleBootloader, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+                MsgBox(My.Resources.textos.CompatibleBootloader, MsgBoxStyle.Critical)
             End If
         Else
-            MsgBox(My.Resources.textos.CompatibleIndicator, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+            MsgBox(My.Resources.textos.CompatibleIndicator, MsgBoxStyle.Critical)
         End If
 
 
@@ -826,7 +826,7 @@ MalamentFitxer:
                 lVersion.Text = "----------"
                 If bCheckIfLabVersion(fs) Then
                     InfoArchivo = False
-                    MsgBox(My.Resources.textos.LoadError, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+                    MsgBox(My.Resources.textos.LoadError, MsgBoxStyle.Critical)
                     fs.Close()
                     Exit Function
 
@@ -1430,7 +1430,7 @@ ErrorEnArchivo:
         RetEstado = ucSendCommand2("W", count, 0, 5, 200, True)
         Dim strMsgAux As String = txt1.Text
         If RetEstado <> 1 Then
-            MsgBox(My.Resources.textos.ConError, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+            MsgBox(My.Resources.textos.ConError, MsgBoxStyle.Critical)
             ProgFlashBlockSERIAL = 3
             Exit Function
 
@@ -2263,7 +2263,7 @@ fallo_lectura:
             Next
             lblSearchStatus.Text = HeartBeatLong.ToString()
         Else
-            MsgBox(My.Resources.textos.ErrCANnoActivo, CType(MsgBoxStyle.Critical, MsgBoxStyle))
+            MsgBox(My.Resources.textos.ErrCANnoActivo, MsgBoxStyle.Critical)
         End If
         butSearch.Enabled = True
         Me.Cursor = Cursors.Default
