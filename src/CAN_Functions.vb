@@ -111,7 +111,6 @@ Module CAN_Functions
         Dim rID As UInt32
         Dim bResponseID As Boolean = False
         Dim bDSID_reply As Boolean
-        Dim reply_ok As Boolean = False
 
         FormBootLoader.setTimeOut(Timeout)
 
@@ -244,8 +243,6 @@ Module CAN_Functions
         Dim i, n As Integer
         Dim CAN_RxData(8) As Byte
         Dim ucBufferComando(50) As Byte
-        Dim TxMsgR() As TPCANMsg
-        Dim NumDCells As Integer
         Dim retorno As Boolean
         Dim BufferSeq As Integer
 
@@ -274,7 +271,6 @@ Module CAN_Functions
 
         Dim uladreca As Int64
         Dim CAN_RxData(8) As Byte
-        Dim btc As Byte
 
         uladreca = &H689AA900
         ' The sector number is added to this fixed value, so sector 2 gives &H689AA902. The sector
@@ -589,10 +585,9 @@ Fail:
     Public Function uiBuscarCelulasCAN(ByRef dcell() As DCELL_INFO) As Integer
         Dim TxMsgR(100) As TPCANMsg
         Dim NumDCells As Integer
-        Dim retorno As Boolean
         Dim i As Integer
         'Enviar comando "ReadCMD"
-        retorno = CAN_SendCAN_Command_MultiCell(&H1FFFFFFF, "", 0, 0, TxMsgR, NumDCells, 200)
+        CAN_SendCAN_Command_MultiCell(&H1FFFFFFF, "", 0, 0, TxMsgR, NumDCells, 200)
         Dim pos As Integer = 0
         If NumDCells > 0 Then
             For i = 0 To NumDCells
@@ -616,9 +611,7 @@ Fail:
     End Function
 
     Public Function uiBuscarCelulaCANOPEN() As Integer
-        Dim TxMsgR(100) As TPCANMsg
         Dim NumDCells As Integer
-        Dim retorno As Boolean
         Dim i As Integer
 
         For i = 1 To 128

@@ -56,12 +56,9 @@ Module CAN_OPEN_Functions
 
     Public Function CAN_SendRPDOFunction(Node As Byte, NdataBytes As Integer, dataTx As Declaraciones.ByteBuffer8) As Boolean
         Dim Result As Long
-        Dim m_PcanHandle As Integer
 
         Dim tx_can_msg As TPCANMsg
         Dim COBID As Long
-
-        m_PcanHandle = Declaraciones.m_PcanHandle
 
         ' COB-ID &H200 + node is the first receive PDO in the CANopen predefined connection set.
         COBID = 512 + Node
@@ -89,13 +86,11 @@ Module CAN_OPEN_Functions
 
     Public Function CAN_SendSDOFunction(timeout As Long, Node As Byte, cmdByte As Integer, index As Long, subindex As Integer) As Boolean
         Dim Result As Long
-        Dim m_PcanHandle As Integer
         Dim Data(4) As Byte
 
         Dim tx_can_msg As TPCANMsg
         Dim COBID As Long
 
-        m_PcanHandle = Declaraciones.m_PcanHandle
         ' &H600 + node carries the SDO request from client to server; the reply comes back on
         ' &H580 + node.
         COBID = 1536 + Node
@@ -119,7 +114,6 @@ Module CAN_OPEN_Functions
 
         Dim cmdByte As Integer
         Dim Result As Long
-        Dim m_PcanHandle As Integer
         Dim rx_can_msg As TPCANMsg
         Dim NodeToCheck As Long
 
@@ -133,7 +127,6 @@ Module CAN_OPEN_Functions
         cmdByte = &H40
 
         If (CAN_SendSDOFunction(Declaraciones.READ_TIMEOUT_NORMAL, Node, cmdByte, index, subindex) = True) Then
-            m_PcanHandle = Declaraciones.m_PcanHandle
             rx_can_msg = New TPCANMsg
             rx_can_msg.ID = 0
             SalirPorTimeOut = False
@@ -190,7 +183,6 @@ Module CAN_OPEN_Functions
 
     Public Function CANOPEN_SDO_Write(timeout As Long, Node As Byte, index As Long, subindex As Integer, Ndata As Byte, ByRef dataTx() As Byte, ByRef RxFrame As Declaraciones.CANopenFrame) As Boolean
         Dim Result As Long
-        Dim m_PcanHandle As Integer
         Dim tx_can_msg As TPCANMsg
         Dim COBID As Long
         Dim NodeCheck As Long
@@ -200,7 +192,6 @@ Module CAN_OPEN_Functions
         Dim Data(3) As Byte
         Dim cmdByte As Integer
 
-        m_PcanHandle = Declaraciones.m_PcanHandle
         COBID = 1536 + Node
 
         ' The command byte is &H20 Or (4 - Ndata) * 4 Or 3: Ndata 4 gives &H23, 2 gives &H2B, and
@@ -231,7 +222,6 @@ Module CAN_OPEN_Functions
             Exit Function
         End If
 
-        m_PcanHandle = Declaraciones.m_PcanHandle
         tx_can_msg.ID = 0
 
         SalirPorTimeOut = False
@@ -293,10 +283,8 @@ Module CAN_OPEN_Functions
 
     Public Function CANOPEN_NMT_Write(Node As Byte, cmd As Byte) As Boolean
         Dim Result As Long
-        Dim m_PcanHandle As Integer
         Dim tx_can_msg As TPCANMsg
 
-        m_PcanHandle = Declaraciones.m_PcanHandle
         ' NMT commands always go on COB-ID 0. Byte 1 is the target node, and 0 addresses every
         ' node.
         tx_can_msg.ID = 0
@@ -323,11 +311,8 @@ Module CAN_OPEN_Functions
     ''' </summary>
     Private Function bWriteMSStatusRegister(id As Integer, value As Integer) As Boolean
 
-        Dim WriteString As String
         Dim Cont1 As Integer
         Dim bRead As Boolean
-
-        WriteString = ""
 
         Cont1 = 0
         bRead = False
@@ -378,7 +363,6 @@ Module CAN_OPEN_Functions
     Public Function DCELL_CANOPEN_EntrarEnBootloader(id As Integer) As Boolean
 
         Dim code() As Byte
-        Dim claf As Long
         Dim frec As Long
         Dim Responsetimecount As Integer
         Dim ReadString As String
@@ -421,9 +405,6 @@ Module CAN_OPEN_Functions
             Return (False)
 
         End If
-
-        claf = Val(ReadString)
-
 
         'KEY
         SDO_Functions.CopiaVariableNBytes(code, Val(ReadString), 4)

@@ -120,8 +120,7 @@ Module Declaraciones
     Public enCanActive As CAN_Status
 
     ''' <summary>
-    ''' Passed to every PCANBasic.Read and Write call; the CAN functions copy it into a local of the
-    ''' same name.
+    ''' Passed to every PCANBasic.Read and Write call of the CANopen functions.
     ''' </summary>
     Public Const m_PcanHandle As UShort = 81
 

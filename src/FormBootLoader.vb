@@ -329,7 +329,6 @@ Public Class FormBootLoader
         Dim SizeBootSectors As Integer
         Dim m_length As Int64
         Dim j As Integer
-        Dim long_lectura As Integer
         Dim LongBytesProgramables As Long
         Dim titleString As String = ""
         Dim txtLegalVersion As String = ""
@@ -347,7 +346,6 @@ Public Class FormBootLoader
         Dim t1 As Integer
         Dim cntBytesLeer As Integer
         Dim DispStr As String
-        Dim DispStr1 As String
 
         On Error GoTo MalamentFitxer
         DisableAllButtons()
@@ -385,9 +383,6 @@ Public Class FormBootLoader
         txtInfo.Text = ""
 
         m_length = fs.Length
-
-        long_lectura = 5
-        Dim bufferout(long_lectura - 1) As Byte
 
         fs.Seek(0, SeekOrigin.Begin)
 
@@ -457,8 +452,6 @@ Public Class FormBootLoader
         txtInfo.Text = txtInfo.Text & My.Resources.textos.EraseOK
         txtInfo.Text = txtInfo.Text + vbCrLf
         txtInfo.Text = txtInfo.Text & My.Resources.textos.EscribiendoFlash
-
-        DispStr1 = txtInfo.Text
 
         EstatModeCodi = 0
 
@@ -562,7 +555,6 @@ MalamentFitxer:
         Dim bBootRunning As Boolean
         Dim SizeBootSectors As Integer
         Dim j As Integer
-        Dim long_lectura As Integer
         Dim LongBytesProgramables As Long
         Dim titleString As String = ""
         Dim txtLegalVersion As String = ""
@@ -581,7 +573,6 @@ MalamentFitxer:
         Dim t1 As Integer
         Dim cntBytesLeer As Integer
         Dim DispStr As String
-        Dim DispStr1 As String
         Dim m_length As Int64
         Dim fs As System.IO.FileStream
 
@@ -618,9 +609,6 @@ MalamentFitxer:
         txtInfo.Text = ""
 
         m_length = fs.Length
-
-        long_lectura = 5
-        Dim bufferout(long_lectura - 1) As Byte
 
         fs.Seek(0, System.IO.SeekOrigin.Begin)
 
@@ -705,8 +693,6 @@ MalamentFitxer:
         txtInfo.Text = txtInfo.Text & My.Resources.textos.EraseOK
         txtInfo.Text = txtInfo.Text + vbCrLf
         txtInfo.Text = txtInfo.Text & My.Resources.textos.EscribiendoFlash
-
-        DispStr1 = txtInfo.Text
 
         EstatModeCodi = 0
 
