@@ -203,7 +203,7 @@ Module CAN_Functions
                     CAN_SendCAN_Command_MultiCell = (NumDCells > 0)
                 End If
                 'Trobat dispositiu
-            Loop Until (st <> PCAN_ERROR_OK) Or NumDCells >= 100
+            Loop Until (st <> PCAN_ERROR_OK) Or NumDCells >= CAN_MULTIREAD_MAX
         Else
             CAN_SendCAN_Command_MultiCell = False
         End If
@@ -252,7 +252,7 @@ Module CAN_Functions
         Do
             ' Eight "I" requests carry the sequence 0 to 7 in the length field. Bytes 3 to 7 of
             ' each reply fill ucBufferComando indices 3 to 42.
-            retorno = CAN_SendCAN_Command(ID, "I", 0, BufferSeq, CAN_RxData, 200, True)
+            retorno = CAN_SendCAN_Command(ID, "I", 0, BufferSeq, CAN_RxData, CAN_TIMEOUT_RX, True)
             If retorno = False Then Return False
             For i = 3 To 7
                 ucBufferComando(n) = CAN_RxData(i)
@@ -283,7 +283,7 @@ Module CAN_Functions
         bOK = False
         ' Erase is tried at most twice and needs reply byte 0 "F" and byte 1 equal to 6.
         While ((cnt < 2) And Not (bOK))
-            cmdstate = CAN_SendCAN_Command(ID, "F", uladreca, NumSectors, CAN_RxData, 6000, False)
+            cmdstate = CAN_SendCAN_Command(ID, "F", uladreca, NumSectors, CAN_RxData, CAN_TIMEOUT_BORRADO_FLASH, False)
             If (cmdstate) Then
                 If (CAN_RxData(0) = Asc("F") And CAN_RxData(1) = 6) Then bOK = True
             End If
@@ -297,7 +297,7 @@ Module CAN_Functions
         Dim varCnt As Integer
         Dim st As Boolean
 
-        st = CAN_SendCAN_Command(IDcan, "Z", 0, 0, ucCanReadBuffer, 200, False)
+        st = CAN_SendCAN_Command(IDcan, "Z", 0, 0, ucCanReadBuffer, CAN_TIMEOUT_RX, False)
         If st = False Then Return False
 
         SNR = 0
@@ -341,9 +341,9 @@ Module CAN_Functions
         ' In fast mode the write command carries 1 in its length field. This matches
         ' ucSendFlashDataCAN not waiting for per-frame replies.
         If (bFastModeCAN = False) Then
-            d = CAN_SendCAN_Command(ID, "W", varAdrInici, 0, CAN_RxData, 200)
+            d = CAN_SendCAN_Command(ID, "W", varAdrInici, 0, CAN_RxData, CAN_TIMEOUT_RX)
         Else
-            d = CAN_SendCAN_Command(ID, "W", varAdrInici, 1, CAN_RxData, 200)
+            d = CAN_SendCAN_Command(ID, "W", varAdrInici, 1, CAN_RxData, CAN_TIMEOUT_RX)
         End If
         msg2 = txt1.Text
         If (d) Then
@@ -371,7 +371,7 @@ Module CAN_Functions
                 ' Each block is tried up to 3 times, and each failed try increments FallosRx.
                 While (varCant <> comResp.RX_ACK) And (i < 3)
                     i = i + 1
-                    varCant = ucSendFlashDataCAN(ID, varBuffer1, varCm142_longitud, SeqCounter, 200)
+                    varCant = ucSendFlashDataCAN(ID, varBuffer1, varCm142_longitud, SeqCounter, CAN_TIMEOUT_RX)
                     If (varCant <> comResp.RX_ACK) Then FallosRx = FallosRx + 1
                 End While
 
@@ -399,7 +399,7 @@ Module CAN_Functions
             txt1.Text = msg2 + "(" + Str(disp_count) + "/" + Str(disp_end) + ")"
             ' A zero-length packet with counter 0 ends write mode. If it fails, only a warning is
             ' shown and WF_OK is still returned.
-            If ucSendFlashDataCAN(ID, varBuffer1, 0, 0, 300) <> comResp.RX_ACK Then MsgBox(My.Resources.textos.ErrorExitWriteMode)
+            If ucSendFlashDataCAN(ID, varBuffer1, 0, 0, CAN_TIMEOUT_BORRADO_WRITE) <> comResp.RX_ACK Then MsgBox(My.Resources.textos.ErrorExitWriteMode)
             Return comErroresR.WF_OK
 
         Else
@@ -438,7 +438,7 @@ fail:
 
         ' In fast mode the timeout is 0, so CAN_SendCAN_Data does not wait for a reply and every
         ' sent frame counts as acknowledged.
-        If (bFastModeCAN = False) Then timeout_CAN = 200 Else timeout_CAN = 0
+        If (bFastModeCAN = False) Then timeout_CAN = CAN_TIMEOUT_RX Else timeout_CAN = 0
 
         buff_Tx2(0) = 2
         buff_Tx2(1) = &H41
@@ -511,7 +511,7 @@ fail:
             StructData_Tx(1) = &H55
             StructData_Tx(2) = &H3F
             StructData_Tx(3) = &HF3
-            b_OK = CAN_SendCAN_Data(ID, 30, 8, StructData_Tx, StructData_Rx, 200)
+            b_OK = CAN_SendCAN_Data(ID, 30, 8, StructData_Tx, StructData_Rx, CAN_TIMEOUT_RX)
             If (b_OK) Then
                 If (StructData_Rx(0) = 30) And (StructData_Rx(1) = 6) Then Return comResp.RX_ACK Else Return comResp.RX_NAK
             Else
@@ -534,12 +534,12 @@ Fail:
         Dim BytesRawCmd(8) As Byte
         Dim b_OK As Boolean
 
-        b_OK = CAN_SendCAN_Command(ID, "C", Initial_adr, 0, BytesRawCmd, 200, False)
+        b_OK = CAN_SendCAN_Command(ID, "C", Initial_adr, 0, BytesRawCmd, CAN_TIMEOUT_RX, False)
         If b_OK = False Then
             check_recibido = 0
             Return False
         End If
-        b_OK = CAN_SendCAN_Command(ID, "L", End_adr, 0, BytesRawCmd, 200, False)
+        b_OK = CAN_SendCAN_Command(ID, "L", End_adr, 0, BytesRawCmd, CAN_TIMEOUT_RX, False)
         If b_OK = False Then
             check_recibido = 0
             Return False
@@ -576,18 +576,18 @@ Fail:
         Dim BytesRawCmd(8) As Byte
         Dim b_OK As Boolean
 
-        b_OK = CAN_SendCAN_Command(ID, "S", &H55A005A, 0, BytesRawCmd, 200, False)
+        b_OK = CAN_SendCAN_Command(ID, "S", &H55A005A, 0, BytesRawCmd, CAN_TIMEOUT_RX, False)
         If b_OK = False Then Return False
         ' Success needs reply byte 0 "S" and byte 1 equal to 6.
         If BytesRawCmd(0) = Asc("S") And BytesRawCmd(1) = 6 Then Return True Else Return False
     End Function
 
     Public Function uiBuscarCelulasCAN(ByRef dcell() As DCELL_INFO) As Integer
-        Dim TxMsgR(100) As TPCANMsg
+        Dim TxMsgR(CAN_MULTIREAD_MAX) As TPCANMsg
         Dim NumDCells As Integer
         Dim i As Integer
         'Enviar comando "ReadCMD"
-        CAN_SendCAN_Command_MultiCell(&H1FFFFFFF, "", 0, 0, TxMsgR, NumDCells, 200)
+        CAN_SendCAN_Command_MultiCell(&H1FFFFFFF, "", 0, 0, TxMsgR, NumDCells, CAN_TIMEOUT_RX)
         Dim pos As Integer = 0
         If NumDCells > 0 Then
             For i = 0 To NumDCells
@@ -614,7 +614,7 @@ Fail:
         Dim NumDCells As Integer
         Dim i As Integer
 
-        For i = 1 To 128
+        For i = 1 To CAN_OPEN_MAX_NODES
             Dcell_Heartbeat_Rx(i) = False
         Next i
 
@@ -652,7 +652,7 @@ Fail:
                 dcellid = rID And &HFF
                 ' A sender is marked by the low byte of its ID, and values of 128 or more are
                 ' ignored.
-                If dcellid < 128 Then Dcell_Heartbeat_Rx(dcellid) = True
+                If dcellid < CAN_OPEN_MAX_NODES Then Dcell_Heartbeat_Rx(dcellid) = True
 
                 bPeerHeartbeat = True
             End If

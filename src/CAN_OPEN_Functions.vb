@@ -318,7 +318,7 @@ Module CAN_OPEN_Functions
         bRead = False
 
         Do
-            If (bWriteCANSDO(id, &H2A00, 1, Declaraciones.TP_UI32, value.ToString, 200) = True) Then
+            If (bWriteCANSDO(id, &H2A00, 1, Declaraciones.TP_UI32, value.ToString, Declaraciones.WRITE_TIMEOUT_NORMAL) = True) Then
                 bRead = True
             End If
             Cont1 += 1

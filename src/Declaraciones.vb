@@ -58,13 +58,13 @@ Module Declaraciones
         Dim Selected As Boolean
     End Structure
     ''' <summary>
-    ''' Sized with (100), so each of these two arrays holds 101 entries, indexes 0 to 100. The
-    ''' heartbeat array holds 129 entries, indexes 0 to 128, so a node number up to 128 can index it
-    ''' directly.
+    ''' Sized with CAN_MULTIREAD_MAX (100), so each of these two arrays holds 101 entries, indexes 0
+    ''' to 100. The heartbeat array holds 129 entries, indexes 0 to 128, so a node number up to 128
+    ''' can index it directly.
     ''' </summary>
-    Public DCell_Found() As DCELL_INFO = New DCELL_INFO(100) {}
-    Public DCell_Checked() As Boolean = New Boolean(100) {}
-    Public Dcell_Heartbeat_Rx() As Boolean = New Boolean(128) {}
+    Public DCell_Found() As DCELL_INFO = New DCELL_INFO(CAN_MULTIREAD_MAX) {}
+    Public DCell_Checked() As Boolean = New Boolean(CAN_MULTIREAD_MAX) {}
+    Public Dcell_Heartbeat_Rx() As Boolean = New Boolean(CAN_OPEN_MAX_NODES) {}
 
     Public bTimerTimeout As Boolean
     Public bTimerSearchTimeout As Boolean
@@ -122,7 +122,7 @@ Module Declaraciones
     ''' <summary>
     ''' Passed to every PCANBasic.Read and Write call of the CANopen functions.
     ''' </summary>
-    Public Const m_PcanHandle As UShort = 81
+    Public Const m_PcanHandle As UShort = Peak.Can.Basic.PCANBasic.PCAN_USBBUS1
 
     Public Const CAN_TIMEOUT_RX As Integer = 200 'Tiempo de Espera maximo para una respuesta SDO
     Public Const CAN_TIMEOUT_BORRADO_FLASH As Integer = 6000 'Tiempo de Espera maximo para una respuesta SDO
