@@ -563,13 +563,13 @@ Fail:
         FinalAdrReadFlash = (Adr_IniciFlash + Longitud) - 1
         FinalAdrReadFile = (Adr_IniciFitxer + Longitud) - 1
         st = ReadFlashBlockChecksumCAN(ID, Adr_IniciFlash, FinalAdrReadFlash, check_flash)
-        If st = False Then Return 3
+        If st = False Then Return comErroresV.VF_VISOR_ERROR
         st = CRC16.ReadFileBinBlockCRC16(fs, Adr_IniciFitxer, FinalAdrReadFile, checkcalculado)
-        If st = False Then Return 4
+        If st = False Then Return comErroresV.VF_FILE_ERROR
 
-        If checkcalculado <> check_flash Then Return 2
+        If checkcalculado <> check_flash Then Return comErroresV.VF_VERIF_FAIL
 
-        Return 1
+        Return comErroresV.VF_OK
     End Function
 
     Public Function bResetEquipoCAN(ID As UInt32) As Boolean

@@ -440,7 +440,7 @@ Public Class FormBootLoader
         ' after the rest is written. A failure before that point leaves sector i as it was.
         EstatOperacio = EraseFlashSectorsSERIAL(txtInfo, (i + 1), CInt(Neraser - 1))
 
-        If EstatOperacio <> 1 Then
+        If EstatOperacio <> comResp.RX_ACK Then
             txtInfo.Text = txtInfo.Text & My.Resources.textos._Fail
             MsgBox(My.Resources.textos.ErrorEraseFlash, MsgBoxStyle.Critical)
             EnableAllButtons()
@@ -471,7 +471,7 @@ Public Class FormBootLoader
             ' the load address only after sector i has been erased.
             EstatOperacio = ProgFlashBlockSERIAL(tamanyBloc, DireccionCargaPrograma + FLASH_SECTOR_SIZE, cntBytesLeer, CByte(EstatModeCodi), txtInfo, fs, ContadorBytesGrabados, m_length)
             ' On failure the code is shown as a digit, Chr(code + 48), so 2 appears as "2".
-            If (EstatOperacio <> 1) Then
+            If (EstatOperacio <> comErroresR.WF_OK) Then
                 'Hay algun error de grabacion: avortamos
                 MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, MsgBoxStyle.Critical)
                 EnableAllButtons()
@@ -481,7 +481,7 @@ Public Class FormBootLoader
             End If
             'primer segment fora el bucle...
             EstatOperacio = EraseFlashSectorsSERIAL(txtInfo, (i), 1)
-            If EstatOperacio <> 1 Then
+            If EstatOperacio <> comResp.RX_ACK Then
                 txtInfo.Text = txtInfo.Text & My.Resources.textos._Fail
                 MsgBox(My.Resources.textos.ErrorEraseFlash, MsgBoxStyle.Critical)
                 EnableAllButtons()
@@ -493,7 +493,7 @@ Public Class FormBootLoader
             EstatModeCodi = 0
             EstatOperacio = ProgFlashBlockSERIAL(0, DireccionCargaPrograma, FLASH_SECTOR_SIZE, CByte(EstatModeCodi), txtInfo, fs, ContadorBytesGrabados, m_length)
 
-            If (EstatOperacio <> 1) Then
+            If (EstatOperacio <> comErroresR.WF_OK) Then
                 'Hay algun error de grabacion: avortamos
                 MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, MsgBoxStyle.Critical)
 
@@ -506,7 +506,7 @@ Public Class FormBootLoader
             End If
             ' 1 means the checksums match; the other codes are named by GetVerificationErrorText.
             EstatOperacio = VerifyDataWritedSERIE(fs, DireccionCargaPrograma, tamanyBloc, m_length)
-            If EstatOperacio <> 1 Then
+            If EstatOperacio <> comErroresV.VF_OK Then
                 txtInfo.Text = txtInfo.Text & My.Resources.textos.VerifError & vbCrLf
                 MsgBox(GetVerificationErrorText(EstatOperacio), MsgBoxStyle.Critical)
 
@@ -519,7 +519,7 @@ Public Class FormBootLoader
         txtInfo.Text = txtInfo.Text + My.Resources.textos.UpdateOK & vbCrLf & My.Resources.textos.Reseting & vbCrLf
         ' A missing ACK here shows ResetError, but the image has already been written and
         ' verified.
-        If ucSendCommand2("S", &H55A005A, 0, 5, 300, True) <> 1 Then
+        If ucSendCommand2("S", &H55A005A, 0, 5, 300, True) <> comResp.RX_ACK Then
             MsgBox(My.Resources.textos.ResetError, MsgBoxStyle.Critical)
         Else
             txtInfo.Text = txtInfo.Text + My.Resources.textos.UpdateFinished & vbCrLf
@@ -707,7 +707,7 @@ MalamentFitxer:
             ' Same split as the serial path: file offset 2048 onward first, then the first 2048
             ' bytes once sector i has been erased.
             EstatOperacio = ProgFlashBlockCAN(IdCan29, tamanyBloc, DireccionCargaPrograma + FLASH_SECTOR_SIZE, cntBytesLeer, CByte(EstatModeCodi), txtInfo, fs, ContadorBytesGrabados, m_length)
-            If (EstatOperacio <> 1) Then
+            If (EstatOperacio <> comErroresR.WF_OK) Then
                 'Hay algun error de grabacion: avortamos
                 MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, MsgBoxStyle.Critical)
                 EnableAllButtons()
@@ -728,7 +728,7 @@ MalamentFitxer:
 
             EstatModeCodi = 0
             EstatOperacio = ProgFlashBlockCAN(IdCan29, 0, DireccionCargaPrograma, FLASH_SECTOR_SIZE, CByte(EstatModeCodi), txtInfo, fs, ContadorBytesGrabados, m_length)
-            If (EstatOperacio <> 1) Then
+            If (EstatOperacio <> comErroresR.WF_OK) Then
                 'Hay algun error de grabacion: avortamos
                 MsgBox(My.Resources.textos.ErrGen & vbCrLf & My.Resources.textos.ErrorCode & Chr(EstatOperacio + 48) & vbCrLf, MsgBoxStyle.Critical)
 
@@ -739,7 +739,7 @@ MalamentFitxer:
                 Exit Function
             End If
             EstatOperacio = VerifyDataWritedCAN(IdCan29, fs, DireccionCargaPrograma, tamanyBloc, m_length)
-            If EstatOperacio <> 1 Then
+            If EstatOperacio <> comErroresV.VF_OK Then
                 txtInfo.Text = txtInfo.Text & My.Resources.textos.VerifError & vbCrLf
                 MsgBox(GetVerificationErrorText(EstatOperacio), MsgBoxStyle.Critical)
 
@@ -979,7 +979,7 @@ ErrorEnArchivo:
         Dim RetEstado As Byte
         'Execute the info command and decode the results
         RetEstado = ucSendCommand2("I", 0, 0, &H2A, 200, True)
-        If RetEstado <> 1 Then
+        If RetEstado <> comResp.RX_ACK Then
             ReadSystemAVInfoSERIAL = False
             Exit Function
         End If
@@ -992,7 +992,7 @@ ErrorEnArchivo:
         Dim RetEstado As Byte
         'Execute the info command and decode the results
         RetEstado = ucSendCommand2("R", AddressToRead, LongToRead, LongToRead + 8, 100, True)
-        If RetEstado <> 1 Then
+        If RetEstado <> comResp.RX_ACK Then
             ReadFlashData = False
             Exit Function
         End If
@@ -1008,7 +1008,7 @@ ErrorEnArchivo:
     Public Function ReadExtraInfo(ByRef UID As String) As Boolean
         Dim RetEstado As Byte
         RetEstado = ucSendCommand2("D", 0, 0, &H1D, 100, True)
-        If RetEstado <> 1 Then
+        If RetEstado <> comResp.RX_ACK Then
             ReadExtraInfo = False
             Exit Function
         End If
@@ -1035,7 +1035,7 @@ ErrorEnArchivo:
         Dim pos As Integer
         Dim RetEstado As Byte
         RetEstado = ucSendCommand2("Z", 0, 0, &H11, 100, True)
-        If RetEstado <> 1 Then
+        If RetEstado <> comResp.RX_ACK Then
             ReadSNR = False
             Exit Function
         End If
@@ -1186,20 +1186,20 @@ ErrorEnArchivo:
                     'procesar la trama?...
 
                     If bTestCheckRx(LongRespuesta) Then
-                        ucSendCommand2 = 2
-                        If BufRx(1) = 6 Then ucSendCommand2 = 1
-                        If BufRx(1) = 21 Then ucSendCommand2 = 2
+                        ucSendCommand2 = comResp.RX_NAK
+                        If BufRx(1) = comEstado.ACK Then ucSendCommand2 = comResp.RX_ACK
+                        If BufRx(1) = 21 Then ucSendCommand2 = comResp.RX_NAK
                     Else
-                        ucSendCommand2 = 4
+                        ucSendCommand2 = comResp.RX_BADCHECKSUM
                     End If
                 Else
-                    ucSendCommand2 = 3
+                    ucSendCommand2 = comResp.RX_TIMEOUT
                 End If
             Else
                 ' With Espera False nothing is read and the send counts as success.
-                ucSendCommand2 = 1
+                ucSendCommand2 = comResp.RX_ACK
             End If
-        Loop While (Not ucSendCommand2 = 1) And (i < 3)
+        Loop While (Not ucSendCommand2 = comResp.RX_ACK) And (i < 3)
 
 
     End Function
@@ -1215,7 +1215,7 @@ ErrorEnArchivo:
         Direccio = &H689AA900
         Direccio = Direccio + InitialSector
 
-        EraseFlashSectorsSERIAL = 3
+        EraseFlashSectorsSERIAL = comResp.RX_TIMEOUT
         j = 0
         RetEstado = comResp.RX_TIMEOUT
         While (j < 2) And Not RetEstado = comResp.RX_ACK
@@ -1226,11 +1226,11 @@ ErrorEnArchivo:
                     'procesar la trama?...
 
                     If bTestCheckRx(5) Then
-                        EraseFlashSectorsSERIAL = 2
-                        If BufRx(1) = 6 Then EraseFlashSectorsSERIAL = 1
-                        If BufRx(1) = 21 Then EraseFlashSectorsSERIAL = 2
+                        EraseFlashSectorsSERIAL = comResp.RX_NAK
+                        If BufRx(1) = comEstado.ACK Then EraseFlashSectorsSERIAL = comResp.RX_ACK
+                        If BufRx(1) = 21 Then EraseFlashSectorsSERIAL = comResp.RX_NAK
                     Else
-                        EraseFlashSectorsSERIAL = 4
+                        EraseFlashSectorsSERIAL = comResp.RX_BADCHECKSUM
                     End If
                 End If
             End If
@@ -1400,11 +1400,11 @@ ErrorEnArchivo:
         Dim k As Long
         Dim Reintentos As Byte
         If Destino Mod 4 Then
-            ProgFlashBlockSERIAL = 4
+            ProgFlashBlockSERIAL = comErroresR.WF_BAD_PARAM
             Exit Function
         End If
         If Longitud Mod 4 Then
-            ProgFlashBlockSERIAL = 4
+            ProgFlashBlockSERIAL = comErroresR.WF_BAD_PARAM
             Exit Function
         End If
         count = Destino
@@ -1415,9 +1415,9 @@ ErrorEnArchivo:
         'Provar Synchro consegueix capgirar-li la truita per poder grabar...
         RetEstado = ucSendCommand2("W", count, 0, 5, 200, True)
         Dim strMsgAux As String = txt1.Text
-        If RetEstado <> 1 Then
+        If RetEstado <> comResp.RX_ACK Then
             MsgBox(My.Resources.textos.ConError, MsgBoxStyle.Critical)
-            ProgFlashBlockSERIAL = 3
+            ProgFlashBlockSERIAL = comErroresR.WF_TIMEOUT
             Exit Function
 
         End If
@@ -1446,14 +1446,14 @@ ErrorEnArchivo:
             Next
 
             Reintentos = 0
-            RetEstado = 2
+            RetEstado = comResp.RX_NAK
             ' Each frame gets up to three sends here, and each send up to three attempts inside
             ' ucSendFlashDataSERIAL, so a frame may go out nine times before the write is
             ' abandoned.
-            While (Not RetEstado = 1) And Reintentos < 3
+            While (Not RetEstado = comResp.RX_ACK) And Reintentos < 3
 
                 RetEstado = ucSendFlashDataSERIAL(Flash_Data, bytesToUploadFinal, SeqCounter, 1000, True)
-                If RetEstado <> 1 Then
+                If RetEstado <> comResp.RX_ACK Then
                     FallosRx = FallosRx + 1
                 End If
                 Reintentos = Reintentos + 1
@@ -1465,20 +1465,20 @@ ErrorEnArchivo:
             Else
                 SeqCounter = SeqCounter + 1
             End If
-            If RetEstado <> 1 Then
+            If RetEstado <> comResp.RX_ACK Then
                 txt1.Text = strMsgAux & "(" & Str(disp_count) & "/" & Str(disp_end) & ")"
                 MsgBox(My.Resources.textos.ErrorWriteFlash)
                 fs.Close()
                 txt1.Text = txt1.Text & vbCrLf
                 txt1.Text = txt1.Text & My.Resources.textos.WriteFail & vbCrLf
                 vSyncToCommandMode()
-                If ucSendFlashDataSERIAL(Flash_Data, 0, 0, 300, True) <> 1 Then
+                If ucSendFlashDataSERIAL(Flash_Data, 0, 0, 300, True) <> comResp.RX_ACK Then
                     MsgBox(My.Resources.textos.ErrorExitWriteMode)
 
                 End If
                 EnableAllButtons()
 
-                ProgFlashBlockSERIAL = 2
+                ProgFlashBlockSERIAL = comErroresR.WF_FAIL
                 Exit Function
             End If
             count = count + bytesToUploadFinal
@@ -1489,12 +1489,12 @@ ErrorEnArchivo:
         txt1.Text = strMsgAux & "(" & Str(disp_count) & "/" & Str(disp_end) & ")"
         ' A zero-length frame follows the last block. If it is not acknowledged, only
         ' ErrorExitWriteMode is shown and the result stays 1.
-        If ucSendFlashDataSERIAL(Flash_Data, 0, 0, 300, True) <> 1 Then
+        If ucSendFlashDataSERIAL(Flash_Data, 0, 0, 300, True) <> comResp.RX_ACK Then
             MsgBox(My.Resources.textos.ErrorExitWriteMode)
 
         End If
 
-        ProgFlashBlockSERIAL = 1
+        ProgFlashBlockSERIAL = comErroresR.WF_OK
     End Function
 
     Public Function EraseFlashSector(ByVal Sector As Integer) As Byte
@@ -1582,16 +1582,16 @@ ErrorEnArchivo:
             If FlagLectura = ST_COM_OK Then
                 'procesar la trama?...
                 If bTestCheckRx(5) Then
-                    ucSendFlashDataSERIAL = 2
-                    If BufRx(1) = 6 Then ucSendFlashDataSERIAL = 1
-                    If BufRx(1) = 21 Then ucSendFlashDataSERIAL = 2
+                    ucSendFlashDataSERIAL = comResp.RX_NAK
+                    If BufRx(1) = comEstado.ACK Then ucSendFlashDataSERIAL = comResp.RX_ACK
+                    If BufRx(1) = 21 Then ucSendFlashDataSERIAL = comResp.RX_NAK
                 Else
-                    ucSendFlashDataSERIAL = 4
+                    ucSendFlashDataSERIAL = comResp.RX_BADCHECKSUM
                 End If
             Else
-                ucSendFlashDataSERIAL = 3
+                ucSendFlashDataSERIAL = comResp.RX_TIMEOUT
             End If
-        Loop While (Not ucSendFlashDataSERIAL = 1) And (i < 3) And Reintentar
+        Loop While (Not ucSendFlashDataSERIAL = comResp.RX_ACK) And (i < 3) And Reintentar
         Exit Function
 
 MalamentFitxer:
@@ -1627,14 +1627,14 @@ MalamentFitxer:
 
         long_lectura = 0
         Estado = ucSendCommand2("C", Initial_adr, long_lectura, 5, 500, True)
-        If Estado <> 1 Then
+        If Estado <> comResp.RX_ACK Then
             check_recibido = 0
             ReadFlashBlockChecksum = Estado
             Exit Function
         End If
         'leemos el siguiente bloque del mismo sector o un sector diferente...
         Estado = ucSendCommand2("L", End_adr, long_lectura, 9, 1000, True)
-        If Estado <> 1 Then
+        If Estado <> comResp.RX_ACK Then
             check_recibido = 0
             ReadFlashBlockChecksum = Estado
             Exit Function
@@ -1664,26 +1664,26 @@ MalamentFitxer:
         m_work = Adr_IniciFlash + Longitud - 1
         m2 = Adr_IniciFitxer + Longitud - 1
         RetCode = ReadFlashBlockChecksum(Adr_IniciFlash, m_work, check_Flash)
-        If RetCode <> 1 Then
+        If RetCode <> comResp.RX_ACK Then
             'Error leyendo??? 
-            VerifyDataWritedSERIE = 3
+            VerifyDataWritedSERIE = comErroresV.VF_VISOR_ERROR
             Exit Function
 
         End If
         If Not CRC16.ReadFileBinBlockCRC16(fs, Adr_IniciFitxer, m2, check_fichero) Then
             'Error leyendo??? 
-            VerifyDataWritedSERIE = 4
+            VerifyDataWritedSERIE = comErroresV.VF_FILE_ERROR
             Exit Function
 
         End If
 
         If check_fichero <> check_Flash Then
             'Error checksum erroneo
-            VerifyDataWritedSERIE = 2
+            VerifyDataWritedSERIE = comErroresV.VF_VERIF_FAIL
             Exit Function
 
         End If
-        VerifyDataWritedSERIE = 1
+        VerifyDataWritedSERIE = comErroresV.VF_OK
     End Function
     ''' <summary>
     ''' Sums little-endian 16-bit words, wrapping at 65536; bytes 34 12 add &amp;H1234. Bytes are
@@ -1723,13 +1723,13 @@ fallo_lectura:
     End Function
     Public Function GetVerificationErrorText(ByVal codi As Integer) As String
         Select Case codi
-            Case 1
+            Case comErroresV.VF_OK
                 GetVerificationErrorText = "VF_OK"
-            Case 2
+            Case comErroresV.VF_VERIF_FAIL
                 GetVerificationErrorText = "VF_VERIF_FAIL"
-            Case 3
+            Case comErroresV.VF_VISOR_ERROR
                 GetVerificationErrorText = "VF_VISOR_ERROR"
-            Case 4
+            Case comErroresV.VF_FILE_ERROR
                 GetVerificationErrorText = "VF_FILE_ERROR"
             Case Else
                 GetVerificationErrorText = "???"
