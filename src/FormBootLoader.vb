@@ -122,10 +122,10 @@ Public Class FormBootLoader
         End If
         PonerTituloProgBootloader(My.Settings.Idioma)
         'Gestion del protocolo utilizado
-        My.Settings.Sistema = "CAN"
+        My.Settings.Sistema = CONEXION_CAN
         ' Sistema has just been set to "CAN", so at load this always takes the CAN branch; serial
         ' is chosen only from the menu.
-        If My.Settings.Sistema = "SERIAL" Then
+        If My.Settings.Sistema = CONEXION_SERIAL Then
             SERIALToolStripMenuItem.Checked = True
             enComm_System = comTYPE.CT_SERIAL
         Else
@@ -133,7 +133,7 @@ Public Class FormBootLoader
             enComm_System = comTYPE.CT_CAN
         End If
         'set the EV CAN bus
-        If My.Settings.Sistema = "CAN" Then
+        If My.Settings.Sistema = CONEXION_CAN Then
             Dim stsResult As TPCANStatus
 
             ' Connects a selected PCAN-USB device
@@ -1122,7 +1122,7 @@ ErrorEnArchivo:
         Dim bufferRxCMD(1) As Byte
 
         If Not PuertoSerie.IsOpen Then PuertoSerie.Open()
-        Response = "W"
+        Response = CnCommWAIT
 
         PuertoSerie.DiscardInBuffer()
         EndOfFrameKinetisBootMode = False
@@ -1161,7 +1161,7 @@ ErrorEnArchivo:
             End If
             RxCounter = 0
             NumBytesRx = LongRespuesta
-            Response = "W"
+            Response = CnCommWAIT
             ' Buffer, counter and flags are reset on every attempt so that bytes left from an
             ' earlier exchange are not decoded as this reply.
             PuertoSerie.DiscardInBuffer()
@@ -1318,16 +1318,16 @@ ErrorEnArchivo:
             RxCounter = RxCounter + NumBytesRxCrides
 
             ' Response is set only from the first CR-terminated text after ucSendCommand2 resets
-            ' it to "W".
+            ' it to CnCommWAIT.
             If InStr(strStringRx, vbCr) Then
-                If Response = "W" Then
+                If Response = CnCommWAIT Then
                     'Ninguna respuesta recibida 
-                    If InStr(strStringRx, Chr(6)) Then
-                        Response = "ACK"
+                    If InStr(strStringRx, Chr(comEstado.ACK)) Then
+                        Response = CnCommACK
                     ElseIf InStr(strStringRx, Chr(&H15)) Then
-                        Response = "NACK"
+                        Response = CnCommNACK
                     Else
-                        Response = "RESP"
+                        Response = CnCommRESP
                     End If
                 End If
                 strStringRx = ""
@@ -2058,7 +2058,7 @@ fallo_lectura:
             mnuItem.Checked = False
         Loop
         mnuX.Checked = True
-        My.Settings.Sistema = "SERIAL"
+        My.Settings.Sistema = CONEXION_SERIAL
         My.Settings.Save()
         enComm_System = comTYPE.CT_SERIAL
         'El sistema va propiament apagat
@@ -2084,7 +2084,7 @@ fallo_lectura:
             mnuItem.Checked = False
         Loop
         mnuX.Checked = True
-        My.Settings.Sistema = "CAN"
+        My.Settings.Sistema = CONEXION_CAN
         My.Settings.Save()
         enComm_System = comTYPE.CT_CAN
         'set the EV CAN bus
@@ -2234,12 +2234,12 @@ fallo_lectura:
                     ' CANopen node IDs are at most 127, so bSeleccionaID treats them as node IDs
                     ' and builds the 29-bit ID from the SNR column.
                     itmX = lstDCELLsList.Items.Add(i)
-                    If bReadCANSDO(i, &H2100, 1, "UI32", strSDOuns) Then
+                    If bReadCANSDO(i, &H2100, 1, TP_UI32, strSDOuns) Then
                         itmX.SubItems.Add(strSDOuns)
                     Else
                         itmX.SubItems.Add("???")
                     End If
-                    If bReadCANSDO(i, &H2100, 3, "UI32", strSDOuns) Then
+                    If bReadCANSDO(i, &H2100, 3, TP_UI32, strSDOuns) Then
                         itmX.SubItems.Add(DecodeWSVer_CANOPEN(strSDOuns))
                     Else
                         itmX.SubItems.Add("???")
