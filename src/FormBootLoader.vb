@@ -330,7 +330,7 @@ Public Class FormBootLoader
         Dim m_length As Int64
         Dim j As Integer
         Dim LongBytesProgramables As Long
-        Dim titleString As String = ""
+        Dim txtSize As String = ""
         Dim txtLegalVersion As String = ""
         Dim TextDevice As String = ""
         Dim txtBootVersion As String = ""
@@ -389,7 +389,7 @@ Public Class FormBootLoader
         '(3685) parem el bootloader
         vPutAVinUpdateMode()
         vSyncToCommandMode()
-        If ReadSystemAVInfoSERIAL(titleString, TextDevice, txtLegalVersion, txtBootVersion, txtIdHard, txtIDsoft, bBootRunning, SizeBootSectors) Then
+        If ReadSystemAVInfoSERIAL(txtSize, TextDevice, txtLegalVersion, txtBootVersion, txtIdHard, txtIDsoft, bBootRunning, SizeBootSectors) Then
             txtInfo.Text = My.Resources.textos.ConOk & vbCrLf
 
         Else
@@ -401,7 +401,7 @@ Public Class FormBootLoader
         End If
 
         'Mirem quina capacitat de programa utilitzem
-        LongBytesProgramables = CLng(1024 * Val(titleString))
+        LongBytesProgramables = CLng(1024 * Val(txtSize))
         ' The size field is in KiB. Example: "256" gives 262144 bytes and 128 sectors of 2048. The
         ' division yields a Double that is rounded half to even on conversion, so "253" gives 126.
         ' A non-numeric field gives 0, which makes every image too large.
@@ -556,7 +556,7 @@ MalamentFitxer:
         Dim SizeBootSectors As Integer
         Dim j As Integer
         Dim LongBytesProgramables As Long
-        Dim titleString As String = ""
+        Dim txtSize As String = ""
         Dim txtLegalVersion As String = ""
         Dim TextDevice As String = ""
         Dim txtBootVersion As String = ""
@@ -616,7 +616,7 @@ MalamentFitxer:
             '(3685) parem el bootloader
             vPutAVinUpdateMode()
             vSyncToCommandMode()
-            If ReadSystemAVInfoSERIAL(titleString, TextDevice, txtLegalVersion, txtBootVersion, txtIdHard, txtIDsoft, bBootRunning, SizeBootSectors) Then
+            If ReadSystemAVInfoSERIAL(txtSize, TextDevice, txtLegalVersion, txtBootVersion, txtIdHard, txtIDsoft, bBootRunning, SizeBootSectors) Then
                 txtInfo.Text = My.Resources.textos.ConOk & vbCrLf
 
             Else
@@ -640,7 +640,7 @@ MalamentFitxer:
                 End If
             End If
             'Read the information from the device
-            If ReadSystemAVInfoCAN(IdCan29, titleString, TextDevice, txtLegalVersion, txtBootVersion, txtIdHard, txtIDsoft, bBootRunning, SizeBootSectors) Then
+            If ReadSystemAVInfoCAN(IdCan29, txtSize, TextDevice, txtLegalVersion, txtBootVersion, txtIdHard, txtIDsoft, bBootRunning, SizeBootSectors) Then
                 txtInfo.Text = My.Resources.textos.ConOk & vbCrLf
 
             Else
@@ -652,7 +652,7 @@ MalamentFitxer:
         End If
 
         'Mirem quina capacitat de programa utilitzem
-        LongBytesProgramables = CLng(1024 * Val(titleString))
+        LongBytesProgramables = CLng(1024 * Val(txtSize))
         BlocksToGrabar = LongBytesProgramables / FLASH_SECTOR_SIZE
         If (txtIdHard = "CN00") Then
             txtInfo.Text = txtInfo.Text & My.Resources.textos.IndSVersion & " " & TextDevice
@@ -954,21 +954,21 @@ ErrorEnArchivo:
 
     End Sub
     ''' <summary>
-    ''' Sends 140 end-of-frame bytes (&amp;H8C), one empty data frame with a single attempt, then
-    ''' 140 more end bytes. This closes whatever frame the device may have been receiving. The
-    ''' result of the empty frame is not checked.
+    ''' Sends 140 (&amp;H8C) end-of-frame bytes (&amp;H8D), one empty data frame with a single
+    ''' attempt, then 140 more end bytes. This closes whatever frame the device may have been
+    ''' receiving. The result of the empty frame is not checked.
     ''' </summary>
     Public Sub vSyncToCommandMode()
-        Dim Counadow As Integer
+        Dim Contador As Integer
         Dim bufferRxCMD(1) As Byte
         Dim bufferTxCMD(2) As Byte
         bufferRxCMD(0) = &H8D
-        For Counadow = 1 To &H8C
+        For Contador = 1 To &H8C
             PuertoSerie.Write(bufferRxCMD, 0, 1)
         Next
         ucSendFlashDataSERIAL(bufferTxCMD, 0, 0, 200, False, True)
 
-        For Counadow = 1 To &H8C
+        For Contador = 1 To &H8C
             PuertoSerie.Write(bufferRxCMD, 0, 1)
         Next
     End Sub
@@ -1656,21 +1656,21 @@ MalamentFitxer:
     ''' read error.
     ''' </summary>
     Public Function VerifyDataWritedSERIE(ByVal fs As System.IO.FileStream, ByVal Adr_IniciFlash As Long, ByVal Adr_IniciFitxer As Long, ByVal Longitud As Long) As Byte
-        Dim m_work As Long
+        Dim FinalAdrReadFlash As Long
         Dim RetCode As Byte
-        Dim m2 As Long
+        Dim FinalAdrReadFile As Long
         Dim check_fichero, check_Flash As Long
 
-        m_work = Adr_IniciFlash + Longitud - 1
-        m2 = Adr_IniciFitxer + Longitud - 1
-        RetCode = ReadFlashBlockChecksum(Adr_IniciFlash, m_work, check_Flash)
+        FinalAdrReadFlash = Adr_IniciFlash + Longitud - 1
+        FinalAdrReadFile = Adr_IniciFitxer + Longitud - 1
+        RetCode = ReadFlashBlockChecksum(Adr_IniciFlash, FinalAdrReadFlash, check_Flash)
         If RetCode <> comResp.RX_ACK Then
             'Error leyendo??? 
             VerifyDataWritedSERIE = comErroresV.VF_VISOR_ERROR
             Exit Function
 
         End If
-        If Not CRC16.ReadFileBinBlockCRC16(fs, Adr_IniciFitxer, m2, check_fichero) Then
+        If Not CRC16.ReadFileBinBlockCRC16(fs, Adr_IniciFitxer, FinalAdrReadFile, check_fichero) Then
             'Error leyendo??? 
             VerifyDataWritedSERIE = comErroresV.VF_FILE_ERROR
             Exit Function
@@ -1915,10 +1915,10 @@ fallo_lectura:
         PuertoSerie.ReceivedBytesThreshold = 1
         PuertoSerie.Encoding = System.Text.Encoding.GetEncoding(1252)
         PuertoSerie.DiscardNull = False
-        Dim title As String
-        If ReadExtraInfo(title) Then
+        Dim UID As String
+        If ReadExtraInfo(UID) Then
 
-            MsgBox("Lectura correcta : " & title)
+            MsgBox("Lectura correcta : " & UID)
         Else
             MsgBox("Fallo lectura")
         End If
@@ -2195,13 +2195,13 @@ fallo_lectura:
         Dim i As Integer
         Dim itmX As ListViewItem
         Dim SizeBootSectors As Integer
-        Dim HeartBeatLong As Integer
+        Dim NumDCells As Integer
 
         Dim strSDOuns As String
 
         bBootRunning = False
         SizeBootSectors = 0
-        HeartBeatLong = 0
+        NumDCells = 0
         strSDOuns = ""
 
         butSearch.Enabled = False
@@ -2218,9 +2218,9 @@ fallo_lectura:
         lblSearchStatus.Text = "0"
         TryConnectCANInterface()
         If enCanActive = CAN_Status.CANST_RUN Then
-            HeartBeatLong = uiBuscarCelulasCAN(DCell_Found)
-            If HeartBeatLong > 0 Then
-                For i = 0 To HeartBeatLong - 1
+            NumDCells = uiBuscarCelulasCAN(DCell_Found)
+            If NumDCells > 0 Then
+                For i = 0 To NumDCells - 1
                     itmX = lstDCELLsList.Items.Add(DCell_Found(i).ID)
                     itmX.SubItems.Add(DCell_Found(i).SNR)
                     ReadSystemAVInfoCAN(CType(DCell_Found(i).ID, UInt32), txtSize, TextDevice, txtLegalVersion, txtBootVersion, txtIdHard, txtIDsoft, bBootRunning, SizeBootSectors)
@@ -2244,10 +2244,10 @@ fallo_lectura:
                     Else
                         itmX.SubItems.Add("???")
                     End If
-                    HeartBeatLong = HeartBeatLong + 1
+                    NumDCells = NumDCells + 1
                 End If
             Next
-            lblSearchStatus.Text = HeartBeatLong.ToString()
+            lblSearchStatus.Text = NumDCells.ToString()
         Else
             MsgBox(My.Resources.textos.ErrCANnoActivo, MsgBoxStyle.Critical)
         End If
