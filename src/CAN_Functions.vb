@@ -83,8 +83,6 @@ Module CAN_Functions
         Dim tstp As Peak.Can.Basic.TPCANTimestamp
 
         rslt = Peak.Can.Basic.PCANBasic.Read(Peak.Can.Basic.PCANBasic.PCAN_USBBUS1, CANMsg, tstp)
-        If (rslt <> PCAN_ERROR_QRCVEMPTY) Then
-        End If
         Return rslt
     End Function
 

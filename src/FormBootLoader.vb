@@ -859,11 +859,9 @@ ErrorEnArchivo:
     ''' </summary>
     Function GetSwMark(ByVal fs As System.IO.FileStream) As String
         Dim Mark(4) As Byte
-        Dim title As String
         fs.Seek(200, System.IO.SeekOrigin.Begin)
         fs.Read(Mark, 0, 4)
-        title = Chr(Mark(0)) + Chr(Mark(1)) + Chr(Mark(2)) + Chr(Mark(3))
-        Return title
+        Return Chr(Mark(0)) + Chr(Mark(1)) + Chr(Mark(2)) + Chr(Mark(3))
     End Function
     ''' <summary>
     ''' Little-endian 16-bit value: bytes 01 00 give 1.
@@ -1306,8 +1304,6 @@ ErrorEnArchivo:
                 k = RxCounter + j
                 If k < MAX_BUF_RX Then
                     BufRxRAW(k) = Buffer(j)
-                Else
-                    k = k
                 End If
                 If Buffer(j) = &H8D Then
                     EndOfFrameKinetisBootMode = True
