@@ -312,20 +312,20 @@ Module CAN_OPEN_Functions
     Private Function bWriteMSStatusRegister(id As Integer, value As Integer) As Boolean
 
         Dim Cont1 As Integer
-        Dim bRead As Boolean
+        Dim bWrite As Boolean
 
         Cont1 = 0
-        bRead = False
+        bWrite = False
 
         Do
             If (bWriteCANSDO(id, &H2A00, 1, Declaraciones.TP_UI32, value.ToString, Declaraciones.WRITE_TIMEOUT_NORMAL) = True) Then
-                bRead = True
+                bWrite = True
             End If
             Cont1 += 1
-        Loop While (Cont1 < 2) And (bRead = False)
+        Loop While (Cont1 < 2) And (bWrite = False)
 
 
-        Return bRead
+        Return bWrite
     End Function
 
     ''' <summary>
